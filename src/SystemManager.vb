@@ -1397,7 +1397,7 @@ Public Class SystemManager
             Obs.Antenna = Tag.Antenna
             Obs.Portal = 0
             Obs.StationName = Me.StationName
-            Obs.ObsType = Observation.ObservationType.PortalRead
+            Obs.ObsType = ObsvType
             Obs.UserId = Nothing
             Obs.ErrorCode = 0
             Obs.Code1 = Portal_Name
