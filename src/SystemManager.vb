@@ -1012,6 +1012,7 @@ Public Class SystemManager
         Me.ReaderIsConnected = False
 
         ' Reader Reset needed
+        mReaderCtrl.Shutdown()
         InitManager()
 
     End Sub

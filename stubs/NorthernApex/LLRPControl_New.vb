@@ -197,7 +197,8 @@ Namespace GalaxyTrack.Customer.Core
                 Try
                     Reader = New LineConnection(mAddress, DefaultPort)
                     Dim Greeting = ""
-                    While Greeting = "" AndAlso Not ShutdownEvent.WaitOne(0)
+                    While Greeting = ""
+                        If ShutdownEvent.WaitOne(0) Then Exit Try
                         Greeting = Reader.ReadLine(500)
                     End While
                     mActivationKey = Greeting
