@@ -35,7 +35,7 @@ Public Class StationTests
             Stn.Read(1, Ada)
             Assert.Contains("OBSERVATION PortalRead Station=""Test Walk"" Portal=""Enter""", Stn.WaitForStored(3)(2))
 
-            Threading.Thread.Sleep(3000)
+            Threading.Thread.Sleep(4000)
             Stn.Read(1, Ada)
             Assert.Contains("OBSERVATION PortalCreepRead", Stn.WaitForStored(4)(3))
         End Using
