@@ -85,16 +85,14 @@ Namespace GalaxyTrack.Customer.Core
         ''' Authenticates on each (re)connection; checks the core every 2 s.
         ''' </summary>
         Protected Overrides Sub ThreadMain()
-            Dim Connected As Boolean? = Nothing
+            Dim WasReachable As Boolean? = Nothing
             Do
-                If Not File.Exists(mDataFile) Then
-                    If Not Equals(Connected, False) Then RaiseEvent ConnectionStatusChanged(Me, False)
-                    Connected = False
-                ElseIf Not Equals(Connected, True) Then
-                    RaiseEvent AuthenticationChanged(Me, Authenticate())
-                    RaiseEvent ConnectionStatusChanged(Me, True)
-                    Connected = True
+                Dim Reachable = File.Exists(mDataFile)
+                If Not Reachable.Equals(WasReachable) Then
+                    If Reachable Then RaiseEvent AuthenticationChanged(Me, Authenticate())
+                    RaiseEvent ConnectionStatusChanged(Me, Reachable)
                 End If
+                WasReachable = Reachable
             Loop Until ShutdownEvent.WaitOne(2000)
         End Sub
 

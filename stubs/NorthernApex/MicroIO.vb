@@ -46,8 +46,7 @@ Namespace MicroIO
                     If Board IsNot Nothing Then Board.Close()
                     Board = Nothing
                 End Try
-                If Stopping Then
-                ElseIf Board Is Nothing Then
+                If Board Is Nothing Then
                     ShutdownEvent.WaitOne(1000)
                 Else
                     WaitHandle.WaitAny({ShutdownEvent, mPackets.WaitDequeue}, 500)
