@@ -73,9 +73,9 @@ Public Class SvcMain
             mSysMgr.Start()
 
         Catch ex As Exception
-            ' The exception is logged and not rethrown, so the service still reports a successful
-            ' start.
+            ' The exception is logged and rethrown, so the service reports a failed start.
             AppLogger.LogMsgUncond(LogLevel.Error, "GalaxyTrack Customer Core: SvcMain: OnStart Error: {0}", ex.Message)
+            Throw
         End Try
     End Sub ' OnStart
 

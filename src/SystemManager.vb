@@ -754,7 +754,8 @@ Public Class SystemManager
         End If
 
         'Init FSM ------------
-        mSysEventQueue = New NorthernApex.Utility.BlockingQueue(Of SysEvent)(WakeUpInterval_ms)
+        ' Made once: a reinitialisation keeps the queue, its events and the handle ThreadMain waits on.
+        If mSysEventQueue Is Nothing Then mSysEventQueue = New NorthernApex.Utility.BlockingQueue(Of SysEvent)(WakeUpInterval_ms)
         'RFID Appliance ------------
         Thread.Sleep(250)   'Delay for Appliance to Initialize 
         'Antenna configurations
@@ -1011,8 +1012,13 @@ Public Class SystemManager
         ChangeState(RunState.Fault)
         Me.ReaderIsConnected = False
 
-        ' Reader Reset needed
+        ' Reader Reset needed: the old reader and board are stopped, and the old reader's
+        ' handlers removed, before InitManager creates new ones.
+        RemoveHandler mReaderCtrl.ConnectionStatusChanged, AddressOf mReaderCtrl_ConnectionStatusChanged
+        RemoveHandler mReaderCtrl.StatusChange, AddressOf mReaderCtrl_StatusChange
+        RemoveHandler mReaderCtrl.TagsObserved, AddressOf mReaderCtrl_RFIDTagsObserved
         mReaderCtrl.Shutdown()
+        If mG400_IOCtrl IsNot Nothing Then mG400_IOCtrl.Shutdown()
         InitManager()
 
     End Sub
@@ -1021,9 +1027,10 @@ Public Class SystemManager
         App.Configuration.Write()
 
         ' Reads are stopped, waiting up to 1500 ms, before the antennas are reconfigured. The
-        ' configuration is saved first.
+        ' configuration is saved first. In Running, reads start again as on entering it.
         mReaderCtrl.DisableReadWithWait(1500)
         SetReaderAntennaConfiguration()
+        If mCurState = RunState.Running Then OnStateEntry(RunState.Running)
     End Sub
 
 

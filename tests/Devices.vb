@@ -8,24 +8,28 @@ Imports NorthernApex.GalaxyTrack.Customer.Core
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' A TcpListener on 127.0.0.1 standing in for the board or the reader: it greets each connection
-''' with Greeting, if any, and keeps every line it receives.
+''' A TcpListener on 127.0.0.1 standing in for the board or the reader: it greets each new connection
+''' with Greeting, if any, counts the open ones and keeps every line it receives.
 ''' </summary>
 Public Class FakeDevice
     Implements IDisposable
     Private ReadOnly mListener As New TcpListener(IPAddress.Loopback, 0)
     Private ReadOnly mLines As New List(Of String)
     Private mWriter As StreamWriter
+    Public Greeting As String
+    Public Connections As Integer
 
     Public Sub New(Optional Greeting As String = Nothing)
+        Me.Greeting = Greeting
         mListener.Start()
         Dim Accept As New Thread(
             Sub()
                 Try
                     Do
                         Dim Client = mListener.AcceptTcpClient()
+                        Interlocked.Increment(Connections)
                         mWriter = New StreamWriter(Client.GetStream()) With {.AutoFlush = True}
-                        If Greeting IsNot Nothing Then mWriter.WriteLine(Greeting)
+                        If Me.Greeting IsNot Nothing Then mWriter.WriteLine(Me.Greeting)
                         Dim Reader As New Thread(
                             Sub()
                                 Dim Input As New StreamReader(Client.GetStream())
@@ -36,6 +40,7 @@ Public Class FakeDevice
                                         mLines.Add(Line)
                                     End SyncLock
                                 Loop
+                                Interlocked.Decrement(Connections)
                             End Sub) With {.IsBackground = True}
                         Reader.Start()
                     Loop
@@ -118,6 +123,7 @@ Public Class Station
         App.Configuration.G400IPPort = Board.Port
         App.Configuration.Impinj_Reader_Address = "127.0.0.1:" & Reader.Port
         mCoreCtrl = Nothing
+        mReaderStartupTimer = Nothing
         Start()
     End Sub
 
@@ -138,6 +144,14 @@ Public Class Station
             Return ReaderCtrlState
         End Get
     End Property
+
+    ''' <summary>
+    ''' Lets the reader's 45 s startup watchdog expire now.
+    ''' </summary>
+    Public Sub ExpireReaderStartup()
+        FakeDevice.WaitUntil(Function() mReaderStartupTimer IsNot Nothing)
+        mReaderStartupTimer.Change(0, Timeout.Infinite)
+    End Sub
 
     Private Shared Function Store() As String()
         Dim StoreFile = Path.Combine(Folder, "netTcp_CoreMain.store.txt")

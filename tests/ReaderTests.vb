@@ -23,4 +23,16 @@ Public Class ReaderTests
             Assert.Equal("MODE AutoSet Single_Target Session1", Stn.Reader.Lines()(0))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub StartupWatchdogShowsFaultThenRestartsReaderAndBoard()
+        Using Stn As New Station(Nothing)
+            Assert.True(FakeDevice.WaitUntil(Function() Stn.Reader.Connections = 1))
+            Stn.Reader.Greeting = "WALK-T"
+            Stn.ExpireReaderStartup()
+            Assert.True(Stn.WaitForBoard(2, "On"))
+            Assert.True(Stn.WaitForRunning())
+            Assert.True(FakeDevice.WaitUntil(Function() Stn.Board.Connections = 1 AndAlso Stn.Reader.Connections = 1))
+        End Using
+    End Sub
 End Class
