@@ -118,7 +118,7 @@ Public Class G400_IO
     End Sub
 
     Sub Flash_Off(ByVal LED As Integer, ByVal OnTime As Integer, ByVal OffTime As Integer, Optional ByVal Count As Integer = -1)
-        Dim OC As NA.OutputChange = New NA.OutputChange(CByte(LED), NA.OutputChange.LEDStates.FlashOff, 300, 300, 3)
+        Dim OC As NA.OutputChange = New NA.OutputChange(CByte(LED), NA.OutputChange.LEDStates.FlashOff, OnTime, OffTime, Count)
         Me.SendPacket("MSG", 1, OC.XmlSerialize)
     End Sub
 

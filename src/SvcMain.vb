@@ -61,7 +61,7 @@ Public Class SvcMain
             '--------------------------------------------------------------------------------------------------------
             Tag96Factory.Register()
 
-            Dim v = My.Application.Info.Version.Major & "." & My.Application.Info.Version.MajorRevision.ToString() & "." & My.Application.Info.Version.Minor.ToString & "." & My.Application.Info.Version.MinorRevision.ToString
+            Dim v = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor.ToString() & "." & My.Application.Info.Version.Build.ToString & "." & My.Application.Info.Version.Revision.ToString
             AppLogger.LogMsgUncond(LogLevel.Debug, "GalaxyTrack Melvirix Mustering: SvcMain: OnStart (Beginning) VER:  {0}", v)
 
             '-------------------------------------------------------------------------------------------------------------------------------

@@ -314,7 +314,7 @@ Public Class SystemManager
                         RdrStackLightState = "Fault"
                 End Select
             Else
-                If RdrStackLightState <> "Starting" Then RdrStackLightState = "Fault"
+                If mCurState <> RunState.Startup Then RdrStackLightState = "Fault"
             End If
             'Handle Core StackLight
             If RdrStackLightState = "OK" Then
@@ -338,7 +338,7 @@ Public Class SystemManager
                 End If
             End If
             ' Reader "Starting" with core "Starting" maps to Startup. A disconnected reader
-            ' stays "Starting" above, so a lost reader shows Startup here, not Fault.
+            ' stays "Starting" above only during Startup; a reader lost later shows Fault.
             If RdrStackLightState = "Starting" And CoreStackLightState = "Starting" Then
                 NextRunState = RunState.Startup
             ElseIf RdrStackLightState = "OK" And CoreStackLightState = "Starting" Then
