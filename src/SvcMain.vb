@@ -82,7 +82,7 @@ Public Class SvcMain
     Protected Overrides Sub OnStop()
         ' mSysMgr stays Nothing if OnStart failed before creating it.
         If mSysMgr IsNot Nothing Then
-            mSysMgr.ShutdownWithWait(-1)
+            mSysMgr.ShutdownWithWait(System.Threading.Timeout.Infinite)
         End If
     End Sub
 

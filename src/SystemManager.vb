@@ -396,7 +396,7 @@ Public Class SystemManager
         AppLogger.LogMsg(Logger.LogLevel.Debug2, "SystemManager.tmrStackLightOn_Callback:  StackLight_ExitIsOff:  {0}", Me.StackLight_ExitIsOff.ToString())
         ' The timer is stopped first so it does not tick again every 1600 ms. This callback
         ' runs on a timer thread, not the manager thread.
-        tmrStackLightOn.Change(-1, -1)
+        tmrStackLightOn.Change(Timeout.Infinite, Timeout.Infinite)
         If Me.StackLight_EnterIsOff = True Then
             ' Outputs 0 and 3 are the enter and exit LEDs, matching OnStateEntry.
             HandleStackLight_WalkThru(SysEventCode.StackLightON_OFF, 0)
@@ -930,9 +930,9 @@ Public Class SystemManager
         AddHandler mReaderCtrl.TagsObserved, AddressOf mReaderCtrl_RFIDTagsObserved
         mReaderCtrl.Start()
 
-        ' A one-shot 45 s watchdog; a period of -1 means no repeat. A reader connection
+        ' A one-shot 45 s watchdog; an infinite period means no repeat. A reader connection
         ' cancels it. If it fires, the manager faults and reinitialises.
-        mReaderStartupTimer = New System.Threading.Timer(cb_ReaderStartupExpire, Nothing, 45000, -1)
+        mReaderStartupTimer = New System.Threading.Timer(cb_ReaderStartupExpire, Nothing, 45000, Timeout.Infinite)
     End Sub
 
 #End Region
@@ -948,7 +948,7 @@ Public Class SystemManager
         ' A disconnect only updates the flag and re-evaluates the lights.
         If isConnected Then
             ' The watchdog is cancelled so a connected reader is not torn down and restarted.
-            mReaderStartupTimer.Change(-1, -1)
+            mReaderStartupTimer.Change(Timeout.Infinite, Timeout.Infinite)
             HandleReaderConnectionStatusChangedWasConnected = True
             HandleStackLight()
         Else
@@ -1006,7 +1006,7 @@ Public Class SystemManager
     Protected Sub HandleReaderStartupTimeExpired()
         AppLogger.LogMsg(Logger.LogLevel.Debug2, "SystemManager.HandleReaderStartupTimeExpired ")
         ' The timer is stopped before reinitialising, because InitManager creates a new one.
-        mReaderStartupTimer.Change(-1, -1)
+        mReaderStartupTimer.Change(Timeout.Infinite, Timeout.Infinite)
         ' Fault is entered so the fault lights show during the restart. InitManager then moves
         ' the state back to Startup.
         ChangeState(RunState.Fault)
