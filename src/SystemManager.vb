@@ -7,9 +7,9 @@ Imports NorthernApex.Utility
 Public Class SystemManager
     Inherits NorthernApex.Threading.ThreadManager
     ''' <summary>
-    ''' Also serves as the seconds-to-milliseconds factor for intervals from the server.
+    ''' The seconds-to-milliseconds factor for intervals from the server.
     ''' </summary>
-    Protected Const DISPLAY_STATUS_TIME As Integer = 1000
+    Protected Const MS_PER_SECOND As Integer = 1000
     Protected Const ConfigFileName As String = "MelvirixMusteringService.xml"
     ''' <summary>
     ''' Used as the loop wait, the queue's timeout argument and the buzzer pulse length, so
@@ -1180,14 +1180,14 @@ Public Class SystemManager
 
                 Me.Stn_Ants = AuthReply.Antennas
 
-                ' The server sends seconds, and DISPLAY_STATUS_TIME converts them to
+                ' The server sends seconds, and MS_PER_SECOND converts them to
                 ' milliseconds. For example, a quick scan of 4 gives 4000 ms, and a
                 ' left-station time of 1800 gives 1800000 ms.
-                Me.mQuickScanInterval = AuthReply.RFID_QuickScanInterval * DISPLAY_STATUS_TIME
-                Me.mIdleInterval = AuthReply.RFID_IdleInterval * DISPLAY_STATUS_TIME
-                Me.mMusterScanInterval = AuthReply.RFID_MusterScanInterval * DISPLAY_STATUS_TIME
-                Me.mRemoveFromList = AuthReply.RFID_LeftStationInterval * DISPLAY_STATUS_TIME
-                Me.mDuplicateReadTime = AuthReply.RFID_LogToCoreInterval * DISPLAY_STATUS_TIME
+                Me.mQuickScanInterval = AuthReply.RFID_QuickScanInterval * MS_PER_SECOND
+                Me.mIdleInterval = AuthReply.RFID_IdleInterval * MS_PER_SECOND
+                Me.mMusterScanInterval = AuthReply.RFID_MusterScanInterval * MS_PER_SECOND
+                Me.mRemoveFromList = AuthReply.RFID_LeftStationInterval * MS_PER_SECOND
+                Me.mDuplicateReadTime = AuthReply.RFID_LogToCoreInterval * MS_PER_SECOND
 
                 AppLogger.LogMsg(Logger.LogLevel.Debug2, "SystemManager.HandleCoreAuthChange - mRemoveFromList: {0}     mDuplicateReadTime:{1}", Me.mRemoveFromList.ToString, Me.mDuplicateReadTime.ToString)
                 ' An error reply clears authentication. A non-error reply without a token
