@@ -210,7 +210,7 @@ Public Class SystemManager
     Protected mG400_IOCtrl As G400_IO
     Protected cb_ReaderStartupExpire As New System.Threading.TimerCallback(AddressOf ReaderStartupExpire)
 
-    Protected HandleReaderConnectionStatusChangedWasConnected As Boolean
+    Protected ReaderWasConnected As Boolean
     ''' <summary>
     ''' Created disarmed with both times Infinite. It is armed only by a blink request in
     ''' ProcessEvent.
@@ -949,11 +949,11 @@ Public Class SystemManager
         If isConnected Then
             ' The watchdog is cancelled so a connected reader is not torn down and restarted.
             mReaderStartupTimer.Change(Timeout.Infinite, Timeout.Infinite)
-            HandleReaderConnectionStatusChangedWasConnected = True
+            ReaderWasConnected = True
             HandleStackLight()
         Else
-            If HandleReaderConnectionStatusChangedWasConnected Then
-                AppLogger.LogMsg(Logger.LogLevel.Debug2, "SystemManager.HandleReaderConnectionStatusChanged Start REaderStartupExpire   HandleReaderConnectionStatusChangedWasConnected: {0}", HandleReaderConnectionStatusChangedWasConnected.ToString)
+            If ReaderWasConnected Then
+                AppLogger.LogMsg(Logger.LogLevel.Debug2, "SystemManager.HandleReaderConnectionStatusChanged Start REaderStartupExpire   HandleReaderConnectionStatusChangedWasConnected: {0}", ReaderWasConnected.ToString)
             End If
             HandleStackLight()
         End If
