@@ -960,7 +960,7 @@ Public Class SystemManager
 
     End Sub
 
-    Private Sub mReaderCtrl_StatusChange(ByVal mReaderCtrl As LLRPControl_New, ByVal RdrStatus As LLRPControl_New.CtrlState)
+    Private Sub mReaderCtrl_StatusChange(ByVal sender As LLRPControl_New, ByVal RdrStatus As LLRPControl_New.CtrlState)
         SendEvent(SysEventCode.RFIDStatusChanged, RdrStatus)
     End Sub
 
