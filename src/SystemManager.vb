@@ -515,12 +515,12 @@ Public Class SystemManager
                     ' ChangeState sets mCurState before calling entry, so this holds whenever
                     ' Running is entered. Reads are re-enabled on every entry: continuous for
                     ' walk and drive stations, quick scan for others.
-                    If Me.mCurState = RunState.Running Then
+                    If mCurState = RunState.Running Then
                         AppLogger.LogMsg(Logger.LogLevel.Debug2, "SystemManager.OnStateEntry: StationName:{0}  ", Me.StationName)
                         If Me.StationName.Contains("Walk") Or Me.StationName.Contains("Drive") Then
-                            Me.mReaderCtrl.EnableRead(LLRPControl_New.CtrlEventId.EnableRead)
+                            mReaderCtrl.EnableRead(LLRPControl_New.CtrlEventId.EnableRead)
                         Else
-                            Me.mReaderCtrl.EnableRead(LLRPControl_New.CtrlEventId.QuickRead)
+                            mReaderCtrl.EnableRead(LLRPControl_New.CtrlEventId.QuickRead)
                         End If
                     End If
 
